@@ -677,11 +677,11 @@ Public Module Main
 
         Select Case My.Settings.settAutoMute
             Case Is = False
-                mobContextMenu.MenuItems(13).Enabled = True 'Activate menu item
-                mobContextMenu.MenuItems(14).Enabled = False 'Deactivate menu item
+                mobContextMenu.MenuItems(14).Enabled = True 'Activate menu item
+                mobContextMenu.MenuItems(15).Enabled = False 'Deactivate menu item
             Case Is = True
-                mobContextMenu.MenuItems(13).Enabled = False 'Activate menu item
-                mobContextMenu.MenuItems(14).Enabled = True 'Deactivate menu item
+                mobContextMenu.MenuItems(14).Enabled = False 'Activate menu item
+                mobContextMenu.MenuItems(15).Enabled = True 'Deactivate menu item
         End Select
         'disconnect if buffering takes too long
         If blnArmBufferCheck Then
