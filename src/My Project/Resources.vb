@@ -7,35 +7,11 @@ Namespace My.Resources
             Return GetType(Resources).Assembly.GetManifestResourceStream(name)
         End Function
 
-        Friend ReadOnly Property Stopped As Icon
-            Get
-                Return New Icon(Embedded("Stopped"))
-            End Get
-        End Property
-
-        Friend ReadOnly Property Paused As Icon
-            Get
-                Return New Icon(Embedded("Paused"))
-            End Get
-        End Property
-
-        Friend ReadOnly Property Running As Icon
-            Get
-                Return New Icon(Embedded("Running"))
-            End Get
-        End Property
-
-        Friend ReadOnly Property R_MT As Icon
-            Get
-                Return New Icon(Embedded("R_MT"))
-            End Get
-        End Property
-
-        Friend ReadOnly Property R_noFS As Icon
-            Get
-                Return New Icon(Embedded("R_noFS"))
-            End Get
-        End Property
+        Friend ReadOnly Property Stopped As New Icon(Embedded("Stopped"))
+        Friend ReadOnly Property Paused As New Icon(Embedded("Paused"))
+        Friend ReadOnly Property Running As New Icon(Embedded("Running"))
+        Friend ReadOnly Property R_MT As New Icon(Embedded("R_MT"))
+        Friend ReadOnly Property R_noFS As New Icon(Embedded("R_noFS"))
 
         Friend ReadOnly Property TuneWav As Stream
             Get
