@@ -56,12 +56,16 @@ Friend Module App
         Return Member("mobNotifyIcon")
     End Function
 
+    Private Function MenuItems() As Menu.MenuItemCollection
+        Return CType(Member("mobContextMenu"), ContextMenu).MenuItems
+    End Function
+
     Friend Function Item(ByVal index As Integer) As MenuItem
-        Return CType(Member("mobContextMenu"), ContextMenu).MenuItems(index)
+        Return MenuItems()(index)
     End Function
 
     Friend Function EnabledItems() As String()
-        Return CType(Member("mobContextMenu"), ContextMenu).MenuItems.Cast(Of MenuItem)().
+        Return MenuItems().Cast(Of MenuItem)().
             Where(Function(i) i.Enabled AndAlso i.Text <> "-").Select(Function(i) i.Text).ToArray()
     End Function
 
