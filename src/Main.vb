@@ -111,8 +111,13 @@ Public Module Main
 
     Private Sub SetUpTimer()
         Try
+            ' Each tick is handed to this control's thread, the program's own, where the menu
+            ' clicks also run, so a tick and a click never change the state, player or menu at once.
+            Dim ctlProgramThread As New Control
+            ctlProgramThread.CreateControl()
             tmrRuntime_Cycle = New System.Timers.Timer
             With tmrRuntime_Cycle
+                .SynchronizingObject = ctlProgramThread
                 ' AutoReset keeps the timer firing, and Refresh_All switches the interval between
                 ' 5000 ms and 500 ms as the state changes.
                 .AutoReset = True
@@ -243,6 +248,7 @@ Public Module Main
     Private Sub l20Volume(ByVal sender As Object, ByVal e As EventArgs)
         Try
             My.Settings.settVolumeSet = intVolumePreset20
+            My.Settings.Save()
             WmpPlayer.settings.volume = My.Settings.settVolumeSet
 
             Call Refresh_All()
@@ -697,15 +703,15 @@ Public Module Main
                     blnArmBufferCheck = False
                     Call Force_Disconnect()
                     MsgBox("Radio stream has timed out.  Please check your Internet connection.", MsgBoxStyle.Critical, strAppName & " " & strVersion)
-                End If
-
-                ' This retries the stream at most once per intNotchInterval (9 s) while waiting.
-                ' dblNotchElapse starts at 0, so the first wait retries at once. With Timer at
-                ' 100.0, the next retry is due after 109.0. PlayStream itself does nothing while
-                ' the player is buffering or transitioning.
-                If dblNotchElapse < Microsoft.VisualBasic.Timer Then
-                    PlayStream(strTuneURL)
-                    dblNotchElapse = Microsoft.VisualBasic.Timer + intNotchInterval
+                Else
+                    ' This retries the stream at most once per intNotchInterval (9 s) while waiting.
+                    ' dblNotchElapse starts at 0, so the first wait retries at once. With Timer at
+                    ' 100.0, the next retry is due after 109.0. PlayStream itself does nothing while
+                    ' the player is buffering or transitioning.
+                    If dblNotchElapse < Microsoft.VisualBasic.Timer Then
+                        PlayStream(strTuneURL)
+                        dblNotchElapse = Microsoft.VisualBasic.Timer + intNotchInterval
+                    End If
                 End If
 
             End If

@@ -1,6 +1,6 @@
 ' Starts the program through its own Sub Main and works it as a user does: the menu items, and
-' the tick handler called by hand with the program's own timer stopped. The simulator file of
-' the FSUIPC stand-in and the station stand-in give the input.
+' the tick handler, called by hand with the program's own timer stopped or made by that timer.
+' The simulator file of the FSUIPC stand-in and the station stand-in give the input.
 Friend Module App
     Private ReadOnly SimFile As String = Path.Combine(Path.GetTempPath(), "WeeTuneBeastie-sim.txt")
     Private Const StationPort As String = "8124"
@@ -106,6 +106,10 @@ Friend Module App
 
     Friend Sub Click(ByVal index As Integer)
         uiControl.Invoke(New MethodInvoker(AddressOf Item(index).PerformClick))
+    End Sub
+
+    Friend Sub OnProgramThread(ByVal action As Action)
+        uiControl.Invoke(action)
     End Sub
 
     ' Mono's tray icon paints on the program's thread, so the tick changes it there too.

@@ -36,11 +36,20 @@ Public Class JobTests
     <Fact>
     Public Sub Connect_WithTheSim_Monitors()
         App.Start("3130 2200")
-        App.Click(0)
-        App.Tick()
+        ' The program's own timer makes the tick, and waits while a click holds the program's thread.
+        Dim timer As Timers.Timer = App.Member("tmrRuntime_Cycle")
+        Dim during As String = Nothing
+        App.OnProgramThread(Sub()
+                                App.Item(0).PerformClick()
+                                timer.Interval = 10
+                                timer.Start()
+                                Thread.Sleep(300)
+                                during = App.Member("strAppStatus")
+                            End Sub)
+        Assert.Equal("Halt", during)
+        App.WaitFor(Function() App.Tray().Text = Name & " (Monitoring)")
         Assert.True(App.Shows(Resources.Paused))
-        Assert.Equal(Name & " (Monitoring)", App.Tray().Text)
-        Assert.Equal(500.0, CType(App.Member("tmrRuntime_Cycle"), Timers.Timer).Interval)
+        Assert.Equal(500.0, timer.Interval)
         Assert.True(App.Item(1).Enabled)
     End Sub
 
@@ -157,15 +166,18 @@ Public Class JobTests
         App.Click(3)
         Assert.InRange(CDbl(App.Member("dblBufferCheck")) - Microsoft.VisualBasic.Timer, 34.0, 35.0)
         App.SetField("dblBufferCheck", Microsoft.VisualBasic.Timer - 1)
+        App.SetField("dblNotchElapse", Microsoft.VisualBasic.Timer - 1)
         Assert.Contains("Radio stream has timed out", App.BoxText(AddressOf App.Tick))
         Assert.Equal(Name & " (Idle)", App.Tray().Text)
+        ' The retry, also due, does not start the stream again.
+        Assert.Equal(WMPPlayState.wmppsStopped, App.Player().playState)
     End Sub
 
     <Fact>
     Public Sub Exit_RemovesTheIconClosesTheConnectionAndSavesTheVolume()
         App.Tuned()
-        ' Volume 20% is kept in memory until Exit saves the settings.
-        App.Click(10)
+        ' A level held in memory only is saved by Exit.
+        App.Settings().settVolumeSet = 20
         Dim tray As NotifyIcon = App.Tray()
         App.Click(18)
         Assert.True(App.Ended())
