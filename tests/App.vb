@@ -104,17 +104,17 @@ Friend Module App
         Tick()
     End Sub
 
-    Friend Sub Click(ByVal index As Integer)
-        uiControl.Invoke(New MethodInvoker(AddressOf Item(index).PerformClick))
-    End Sub
-
     Friend Sub OnProgramThread(ByVal action As Action)
         uiControl.Invoke(action)
     End Sub
 
+    Friend Sub Click(ByVal index As Integer)
+        OnProgramThread(AddressOf Item(index).PerformClick)
+    End Sub
+
     ' Mono's tray icon paints on the program's thread, so the tick changes it there too.
     Friend Sub Tick()
-        uiControl.Invoke(New MethodInvoker(Sub() WeeTuneBeastie.Main.tmrRuntime_Cycle_Elapsed(Nothing, Nothing)))
+        OnProgramThread(Sub() WeeTuneBeastie.Main.tmrRuntime_Cycle_Elapsed(Nothing, Nothing))
     End Sub
 
     Friend Function Ended() As Boolean
