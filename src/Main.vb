@@ -89,9 +89,9 @@ Public Module Main
             CreateMenu()
 
             ' assign the menubar to notifyicon
-            mobNotifyicon.ContextMenu = MobContextMenu
+            mobNotifyIcon.ContextMenu = mobContextMenu
             mobNotifyIcon.Icon = My.Resources.Stopped
-            mobNotifyicon.Text = strAppName & " " & strVersion & " (Idle)"
+            mobNotifyIcon.Text = strAppName & " " & strVersion & " (Idle)"
 
             ' ini timer
             SetUpTimer()
@@ -546,7 +546,7 @@ Public Module Main
             ' earlier state: 500 ms when coming from "False", 5000 ms when coming from "Halt".
             Case Is = "True"
                 mobNotifyIcon.Icon = My.Resources.Running
-                mobNotifyicon.Text = strAppName & " " & strVersion & " (Playing)"
+                mobNotifyIcon.Text = strAppName & " " & strVersion & " (Playing)"
                 mobContextMenu.MenuItems(0).Enabled = False 'Connect to FS
                 mobContextMenu.MenuItems(1).Enabled = True  'Disconnect
                 mobContextMenu.MenuItems(3).Enabled = False 'Play Radio Now
