@@ -402,12 +402,12 @@ Public Module Main
                 blnFSBusyMuteFlag = False
                 ' strCom2 is only updated while the sim is not busy, so during pause or menus it
                 ' keeps the last frequency read.
-                Dim varCom2 As String = offCom2ActiveRead.Value.ToString("X")
+                Dim strCom2Hex As String = offCom2ActiveRead.Value.ToString("X")
                 ' COM2 is read as a four-digit hex number with the leading 1 implied, so 0x2345
                 ' gives "2345" and then "123.45", the same form as strTuneFrequency. If the value
                 ' has fewer than four hex digits, Substring throws, the general Catch below drops
                 ' the error, and strCom2 keeps its old value.
-                strCom2 = "1" & varCom2.Substring(0, 2) & "." & varCom2.Substring(2, 2)
+                strCom2 = "1" & strCom2Hex.Substring(0, 2) & "." & strCom2Hex.Substring(2, 2)
             End If
 
         Catch ex As FSUIPCException
