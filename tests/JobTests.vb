@@ -1,4 +1,4 @@
-' One short test for each job of ../shared/JOBS.md, then the branches that the jobs rest on.
+' One short test for each thing that the program does, then the branches that these rest on.
 Public Class JobTests
     Implements IDisposable
 
