@@ -73,7 +73,6 @@ Public Module Main
             blnTryConnectionPlease = False
             blnFSBusyMuteFlag = False
 
-            Dim strMbox As String
             intWaitIntervalCycle = 5000
             intRuntimeIntervalCycle = 500
             ' The app starts from a closed sim connection to match the initial "Halt" state.
